@@ -35,7 +35,6 @@ Public Class AcquireChoiceTests
     <Fact>
     Public Sub FirstRunStoresScanning()
         Using form As Form1 = ShowForm1(), kview As RegistryKey = Registry.CurrentUser.OpenSubKey(KviewKey)
-            Assert.NotNull(kview)
             Assert.Equal(RegistryValueKind.DWord, kview.GetValueKind("AcquireFile"))
             Assert.Equal(0, kview.GetValue("AcquireFile"))
             Assert.Equal("", kview.GetValue("AcquireFolder"))

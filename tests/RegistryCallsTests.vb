@@ -3,9 +3,16 @@
 Public Class RegistryCallsTests
 
     Private Const TestKey As String = "Software\Quabetra\RegistryCallsTests"
+    Private ReadOnly hkcu As RegistryKey = Registry.CurrentUser
+    Private ReadOnly titles As New List(Of String)
+    Private raw As Object
+
+    Public Sub New()
+        hkcu.DeleteSubKeyTree(TestKey, False)
+    End Sub
 
     ' Closes each modal MessageBox titled "Error: ..." as it opens, and keeps its title.
-    Friend Shared Function CloseErrorBoxes(ByVal titles As List(Of String)) As Timer
+    Private Function CloseErrorBoxes() As Timer
         Dim closer As New Timer With {.Interval = 50}
         AddHandler closer.Tick, Sub()
                                     For Each open As Form In Application.OpenForms.Cast(Of Form).ToList()
@@ -21,11 +28,7 @@ Public Class RegistryCallsTests
 
     <Fact>
     Public Sub PublicCallsRoundTripThroughTheRegistry()
-        Dim hkcu As RegistryKey = Registry.CurrentUser
-        Dim raw As Object = Nothing
-        Dim titles As New List(Of String)
-        hkcu.DeleteSubKeyTree(TestKey, False)
-        Using form As New Form1(), closer As Timer = CloseErrorBoxes(titles)
+        Using form As New Form1(), closer As Timer = CloseErrorBoxes()
             Assert.True(form.CreateRegistrySubKey(hkcu, TestKey & "\Nested\Inner", RegistryKeyPermissionCheck.Default))
             Assert.NotNull(hkcu.OpenSubKey(TestKey & "\Nested\Inner"))
 
@@ -45,12 +48,8 @@ Public Class RegistryCallsTests
 
     <Fact>
     Public Sub FailuresShowAnErrorAndReturnEmptyOrFalse()
-        Dim hkcu As RegistryKey = Registry.CurrentUser
-        Dim raw As Object = Nothing
-        Dim titles As New List(Of String)
-        hkcu.DeleteSubKeyTree(TestKey, False)
         hkcu.CreateSubKey(TestKey & "\Parent\Child").Close()
-        Using form As New Form1(), closer As Timer = CloseErrorBoxes(titles)
+        Using form As New Form1(), closer As Timer = CloseErrorBoxes()
             Assert.Equal("", form.ReadRegistryValue(hkcu, TestKey & "\Missing", "Count", raw))
             Assert.Equal("", form.ReadRegistryValue(hkcu, TestKey, "Missing", raw))
             Assert.False(form.DeleteSubKeyValue(hkcu, TestKey, "Missing"))

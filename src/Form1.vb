@@ -14,13 +14,13 @@ Public Class Form1
             settingsValue = acquireTypeRegKey.GetValue("AcquireFile", "null")
         Catch myException1 As Exception
             Try
-                Registry.CurrentUser.CreateSubKey("Software\\Quabetra\\kview")
+                Registry.CurrentUser.CreateSubKey("Software\\Quabetra\\kview").Close()
                 acquireTypeRegKey = Registry.CurrentUser.OpenSubKey("Software\\Quabetra\\kview", True)
                 settingsValue = acquireTypeRegKey.GetValue("AcquireFile", "null")
             Catch myException2 As Exception
                 ' Each parent is created first. This runs only after the nested create has failed.
-                Registry.CurrentUser.CreateSubKey("Software\\Quabetra")
-                Registry.CurrentUser.CreateSubKey("Software\\Quabetra\\kview")
+                Registry.CurrentUser.CreateSubKey("Software\\Quabetra").Close()
+                Registry.CurrentUser.CreateSubKey("Software\\Quabetra\\kview").Close()
                 acquireTypeRegKey = Registry.CurrentUser.OpenSubKey("Software\\Quabetra\\kview", True)
                 settingsValue = acquireTypeRegKey.GetValue("AcquireFile", "null")
             End Try
@@ -60,6 +60,7 @@ Public Class Form1
             SubKey = MainKey.OpenSubKey(sKey, True)
             If SubKey Is Nothing Then Throw New Exception("The Registry SubKey provided doesnt exist!")
             oNameValue = SubKey.GetValue(sKeyName)
+            SubKey.Close()
             oReturn = oNameValue.ToString
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Error: Reading Registry Value", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -84,6 +85,7 @@ Public Class Form1
             SubKey = MainKey.OpenSubKey(sKey, True)
             If SubKey Is Nothing Then SubKey = MainKey.CreateSubKey(sKey, Microsoft.Win32.RegistryKeyPermissionCheck.Default)
             SubKey.SetValue(sKeyName, oNameValue, RegType)
+            SubKey.Close()
 
             Return True
         Catch ex As Exception
@@ -94,15 +96,16 @@ Public Class Form1
 
     Public Function DeleteSubKeyValue(ByVal MainKey As RegistryKey, ByVal sKey As String, ByVal sKeyName As String) As Boolean
         Try
-            Dim RegPath As RegistryKey = MainKey.OpenSubKey(sKey, True)
-            If (Not (RegPath) Is Nothing) Then                 'Delete Value
-                ' throwOnMissingValue is True, so a missing value ends in the Catch and returns
-                ' False.
-                RegPath.DeleteValue(sKeyName, True)
-                Return True
-            Else
-                Throw New Exception("The SubKey provided doesnt exist! Please check your entry and try again")
-            End If
+            Using RegPath As RegistryKey = MainKey.OpenSubKey(sKey, True)
+                If (Not (RegPath) Is Nothing) Then                 'Delete Value
+                    ' throwOnMissingValue is True, so a missing value ends in the Catch and returns
+                    ' False.
+                    RegPath.DeleteValue(sKeyName, True)
+                    Return True
+                Else
+                    Throw New Exception("The SubKey provided doesnt exist! Please check your entry and try again")
+                End If
+            End Using
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Error: Deleting SubKey Value", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
@@ -113,6 +116,7 @@ Public Class Form1
         Try
             Dim RegPath As RegistryKey = MainKey.OpenSubKey(sKey, True)
             If (Not (RegPath) Is Nothing) Then                 'Delete SubKey
+                RegPath.Close()
                 ' DeleteSubKey throws if the subkey has children of its own.
                 MainKey.DeleteSubKey(sKey, True)
                 Return True

@@ -55,7 +55,7 @@ Public Class Form1
     ''' </summary>
     Public Function ReadRegistryValue(ByVal MainKey As RegistryKey, ByVal sKey As String, ByVal sKeyName As String, ByRef oNameValue As Object) As String
         Dim SubKey As RegistryKey
-        Dim oReturn As New [String]("".ToCharArray)
+        Dim oReturn As String = ""
         Try
             SubKey = MainKey.OpenSubKey(sKey, True)
             If SubKey Is Nothing Then Throw New Exception("The Registry SubKey provided doesnt exist!")
